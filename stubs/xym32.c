@@ -135,11 +135,15 @@ static int launch(int Port, char **argv, int n, const char *file, const char *di
 	snprintf(dev, sizeof dev, "COM%d", Port + 1);
 	if (pipe2(pipefd, O_CLOEXEC)) return XY_INTERNAL_ERROR;
 	fcntl(pipefd[0], F_SETFL, O_NONBLOCK);
+	sigset_t all, old;
+	sigfillset(&all);
+	pthread_sigmask(SIG_SETMASK, &all, &old); /* no signal reaches the caller's handlers in the copy */
 	pid_t pid = fork();
 	if (!pid) {
 		setpgid(0, 0);
-		for (int sig = 1; sig < 32; sig++) /* not the caller's handlers: this is a copy of its process */
+		for (int sig = 1; sig < 32; sig++)
 			signal(sig, sig == SIGPIPE ? SIG_IGN : SIG_DFL);
+		pthread_sigmask(SIG_SETMASK, &old, 0);
 		dup2(pipefd[1], 2);
 		int d = open(dev, O_RDWR | O_NOCTTY | O_CLOEXEC);
 		if (d < 0 || socketpair(AF_UNIX, SOCK_STREAM | SOCK_CLOEXEC, 0, sv)) perror(dev), _exit(127);
@@ -158,6 +162,7 @@ static int launch(int Port, char **argv, int n, const char *file, const char *di
 		waitpid(tool, &status, 0);
 		_exit(status != 0);
 	}
+	pthread_sigmask(SIG_SETMASK, &old, 0);
 	close(pipefd[1]);
 	if (pid < 0) return close(pipefd[0]), XY_INTERNAL_ERROR;
 	setpgid(pid, pid);
