@@ -157,6 +157,7 @@ static int launch(int Port, char **argv, int n, const char *file, const char *di
 			_exit(127);
 		}
 		close(sv[1]);
+		signal(SIGTERM, SIG_IGN); /* xyAbort stops the tool, whose last words still pass */
 		relay(d, sv[0]);
 		close(sv[0]);
 		waitpid(tool, &status, 0);
