@@ -176,34 +176,32 @@ int SioDCD(int Port) { return line(Port, 'R', TIOCM_CD); }
 int SioRI(int Port) { return line(Port, 'R', TIOCM_RI); }
 
 /* The line errors counted by the driver since the last call, as WSC_ bits. */
-static int lineerrors(int Port, int fd, int *breaks)
+static int lineerrors(int Port, int fd)
 {
 	struct serial_icounter_struct now, *old = &seen[Port];
 	if (ioctl(fd, TIOCGICOUNT, &now)) return syserr();
 	int bits = (now.buf_overrun != old->buf_overrun) | (now.overrun != old->overrun) << 1
 		| (now.parity != old->parity) << 2 | (now.frame != old->frame) << 3 | (now.brk != old->brk) << 4;
-	*breaks = now.brk != old->brk;
 	*old = now;
 	return bits;
 }
 
 int SioBrkSig(int Port, int Cmd)
 {
-	int breaks, r;
+	int r;
 	OPEN(Port);
 	if (Cmd == 'A') return fail(ioctl(fd, TIOCSBRK));
 	if (Cmd == 'C') return fail(ioctl(fd, TIOCCBRK));
 	if (Cmd != 'D') return WSC_RANGE;
-	r = lineerrors(Port, fd, &breaks);
-	return r < 0 ? r : breaks;
+	r = lineerrors(Port, fd);
+	return r < 0 ? r : !!(r & 0x10);
 }
 
 int SioStatus(int Port, int Mask)
 {
-	int breaks;
 	OPEN(Port);
 	struct pollfd p = { fd, POLLOUT, 0 };
-	int r = lineerrors(Port, fd, &breaks);
+	int r = lineerrors(Port, fd);
 	if (r < 0) return r;
 	if (poll(&p, 1, 0) == 0) r |= 0x100;
 	return r & Mask;
