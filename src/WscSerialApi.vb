@@ -151,7 +151,7 @@ Module WscSerialApi
 	Public Declare Function SioGets Lib "WSC32.DLL" (ByVal Port As Integer, ByRef Buffer As String, ByVal StringSize As Integer) As Integer
 	Public Declare Function SioInfo Lib "WSC32.DLL" (ByVal Cmd As Integer) As Integer
 	Public Declare Function SioMessage Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Handle As Integer, ByVal MsgCode As Integer, ByVal Mask As Integer) As Integer
-	Public Declare Function SioParms Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Code1 As Integer, ByVal Code2 As Integer, ByVal Code3 As Integer) As Integer
+	Public Declare Function SioParms Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Parity As Integer, ByVal StopBits As Integer, ByVal WordLength As Integer) As Integer
 	Public Declare Function SioPutc Lib "WSC32.DLL" (ByVal Port As Integer, ByVal AscChr As Integer) As Integer
 	Public Declare Function SioPuts Lib "WSC32.DLL" (ByVal Port As Integer, ByRef Buffer As String, ByVal Size As Integer) As Integer
 	Public Declare Function SioRead Lib "WSC32.DLL" (ByVal Port As Integer, ByVal RegVal As Integer) As Integer
