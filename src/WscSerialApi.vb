@@ -140,7 +140,7 @@ Module WscSerialApi
 	Public Declare Function SioDCD Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
 	Public Declare Function SioDone Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
 	Public Declare Function SioDSR Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
-	Public Declare Function SioDTR Lib "WSC32.DLL" (ByVal Port As Integer, ByVal AscChr As Integer) As Integer
+	Public Declare Function SioDTR Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Cmd As Integer) As Integer
 	Public Declare Function SioEvent Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Mask As Integer) As Integer
 	Public Declare Function SioFlow Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Code As Integer) As Integer
 	Public Declare Function SioGetc Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
@@ -157,7 +157,7 @@ Module WscSerialApi
 	Public Declare Function SioRead Lib "WSC32.DLL" (ByVal Port As Integer, ByVal RegVal As Integer) As Integer
 	Public Declare Function SioReset Lib "WSC32.DLL" (ByVal Port As Integer, ByVal RxQueSize As Integer, ByVal TxQueSize As Integer) As Integer
 	Public Declare Function SioRI Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
-	Public Declare Function SioRTS Lib "WSC32.DLL" (ByVal Port As Integer, ByVal AscChr As Integer) As Integer
+	Public Declare Function SioRTS Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Cmd As Integer) As Integer
 	Public Declare Function SioRxClear Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
 	Public Declare Function SioRxQue Lib "WSC32.DLL" (ByVal Port As Integer) As Integer
 	Public Declare Function SioStatus Lib "WSC32.DLL" (ByVal Port As Integer, ByVal Mask As Integer) As Integer
