@@ -82,7 +82,7 @@ Module XymodemApi
 	Public Declare Function xyGetParameter Lib "XYM32.DLL" (ByVal Port As Integer, ByVal ParmName As Integer) As Integer
 	Public Declare Function xySetParameter Lib "XYM32.DLL" (ByVal Port As Integer, ByVal ParmName As Integer, ByVal ParmValue As Integer) As Integer
 	Public Declare Function xyRelease Lib "XYM32.DLL" () As Integer
-	Public Declare Function xyStartRx Lib "XYM32.DLL" (ByVal Port As Integer, ByRef Buffer As String, ByVal NCRchar As Integer, ByVal Batch As Integer) As Integer
+	Public Declare Function xyStartRx Lib "XYM32.DLL" (ByVal Port As Integer, ByRef Buffer As String, ByVal NCGchar As Integer, ByVal Batch As Integer) As Integer
 	Public Declare Function xyStartTx Lib "XYM32.DLL" (ByVal Port As Integer, ByRef Buffer As String, ByVal OneKflag As Integer, ByVal Batch As Integer) As Integer
 	''' <summary>
 	''' ParmName here takes a string parameter such as XY_SET_FILES_DIR, numbered 58. Numeric
